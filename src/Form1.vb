@@ -270,6 +270,11 @@ Public Class Form1
         myStreamWriter.Close()
         myStreamWriter.Dispose()
 
+        ' New mail is checked for in the background once a minute.
+        myMailReceiveInterval = 60000
+        Timer2.Interval = myMailReceiveInterval
+        Timer2.Start()
+
         btnEnter.Focus()
 
     End Sub
