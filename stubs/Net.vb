@@ -1,11 +1,5 @@
 ' Stands in for the TKMP mail library (namespace TKMP.Net): the POP3 members that Form1 calls,
 ' handing the work to MailKit's POP3 client.
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports MailKit
-Imports MailKit.Net.Pop3
-Imports MailKit.Security
 
 Namespace TKMP.Net
 

@@ -1,9 +1,5 @@
 ' Stands in for the TKMP mail library (namespace TKMP.Reader): the message reading members that
 ' Form1 calls, handing the parsing and decoding to MimeKit.
-Imports System.Collections.Generic
-Imports System.IO
-Imports System.Linq
-Imports MimeKit
 
 Namespace TKMP.Reader
 

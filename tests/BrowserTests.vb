@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Jobs 1 to 7: the start, the browser keys, the drag, the power key and the mail menu.
 ''' </summary>

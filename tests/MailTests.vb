@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Jobs 8 to 13, against the mail servers that start-mail-servers.sh starts. Each test begins
 ''' with an empty mailbox and the phone's mail menu open.

@@ -1,15 +1,10 @@
-Imports System.IO
-Imports System.Reflection
-Imports MailKit.Net.Pop3
-Imports MailKit.Security
-
 ' Form1 and the mail servers are shared, so the tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Starts Form1 as the program does and reaches the mailbox it uses.
 ''' </summary>
-Module Phone
+Module PhoneDriver
 
     ''' <summary>The data folder next to the program, where Form1 reads and writes its files.</summary>
     Public ReadOnly DataPath As String = Path.Combine(Path.GetDirectoryName(GetType(Form1).Assembly.Location), "data")
