@@ -27,8 +27,8 @@ Public Class Form1
     Dim myMode As String
     Dim myMailAddress, myMailSMTP, myMailPOP, myMailSMTPPort, myMailPOPPort, myMailID, myMailPassword As String
     ''' <summary>
-    ''' Holds one address book line per slot, 101 slots (0 to 100), filled in file order by
-    ''' Form1_Load.
+    ''' Holds one address book line per slot, filled in file order by Form1_Load: 101 slots (0 to
+    ''' 100), grown for a longer address book.
     ''' </summary>
     Dim myMailAddressList(100) As String
     Dim myMailTemp As String
@@ -249,6 +249,7 @@ Public Class Form1
         ComboBoxMail.Items.Clear()
         Do While Not myValue Is Nothing
 
+            If myNumber > UBound(myMailAddressList) Then ReDim Preserve myMailAddressList(myNumber)
             myMailAddressList(myNumber) = myValue
             ComboBoxMail.Items.Add(myValue)
 
@@ -434,6 +435,7 @@ Public Class Form1
         mySmtpClient = New System.Net.Mail.SmtpClient(myMailSMTP)
         'ポート番号
         mySmtpClient.Port = CInt(myMailSMTPPort) ' 587
+        mySmtpClient.Credentials = New NetworkCredential(myMailID, myMailPassword)
 
         'メールフロム作成
         '（送信アドレス，送信時に表示する名前）
@@ -443,7 +445,12 @@ Public Class Form1
         myMailMessage.From = myMailFrom
 
         '送信先アドレス
-        myMailMessage.To.Add(ComboBoxMail.Text)
+        Try
+            myMailMessage.To.Add(ComboBoxMail.Text)
+        Catch myFormatException As FormatException
+            MsgBox(myFormatException.Message)
+            Exit Sub
+        End Try
 
         '件名
         myMailMessage.Subject = txtNewSubject.Text
@@ -873,7 +880,13 @@ Public Class Form1
         Dim logon As New TKMP.Net.BasicPopLogon(myMailID, myMailPassword)
 
         'サーバーのホストを取得
-        Dim hostAddress As IPAddress = Dns.Resolve(myMailPOP).AddressList(0)
+        Dim hostAddress As IPAddress
+        Try
+            hostAddress = Dns.Resolve(myMailPOP).AddressList(0)
+        Catch mySocketException As Sockets.SocketException
+            Console.WriteLine("接続失敗")
+            Exit Sub
+        End Try
 
         'PopClientのインスタンスを生成
         Dim client As New TKMP.Net.PopClient(logon, hostAddress, CInt(myMailPOPPort))
@@ -913,9 +926,9 @@ Public Class Form1
         For Each md As TKMP.Net.MailData In mdArraylist
 
             ' The header must be read first: it replaces myMailTemp, and the body is appended
-            ' after it.
+            ' after it. Without a header, myMailTemp stays empty and the body is not read.
             MailDataReadHeader(md)
-            MailDataReadBody(md)
+            If Not myMailTemp = "" Then MailDataReadBody(md)
 
             If Not Trim(myMailTemp) = "" Then
                 Dim mySw As StreamWriter
@@ -927,10 +940,11 @@ Public Class Form1
 
             End If
 
-            ' Deletes by the same position as the message just stored.
+            ' Deletes the message just stored, by the same position. One that was not stored
+            ' stays on the server.
             Dim delos As TKMP.Net.MailData = client.MailDatas(myNumber)
 
-            delos.Delete()
+            If Not Trim(myMailTemp) = "" Then delos.Delete()
 
             myNumber = myNumber + 1
 
@@ -952,6 +966,7 @@ Public Class Form1
     End Sub
     ''' <summary>
     ''' Sets myMailTemp to "sender#c#date#c#subject#c#", with the date as yyyy/MM/dd HH:mm:ss.
+    ''' It is left empty when the header cannot be read.
     ''' </summary>
     Private Sub MailDataReadHeader(ByVal MailData As TKMP.Net.MailData)
 
@@ -960,6 +975,7 @@ Public Class Form1
         Dim sub1 As String
         Dim mr As TKMP.Reader.MailReader
 
+        myMailTemp = ""
         If Not (MailData.ReadHeader()) Then Exit Sub
 
         mr = New TKMP.Reader.MailReader(MailData.HeaderStream, False)
@@ -970,12 +986,12 @@ Public Class Form1
 
 
         myMailTemp = fr
-        ' For a From that begins with a quoted name, only the name is kept: "Name" <a@b> gives
-        ' Name.
+        ' For a From that begins with a quoted name, only the address is kept: "Name" <a@b>
+        ' gives a@b, so that a reply can be sent to it.
         If myMailTemp.IndexOf(""""c) > -1 Then
 
-            myMailTemp = myMailTemp.Substring(1, myMailTemp.Length - 1)
-            myMailTemp = myMailTemp.Substring(0, myMailTemp.IndexOf(""""c))
+            myMailTemp = myMailTemp.Substring(myMailTemp.LastIndexOf("<"c) + 1, myMailTemp.Length - myMailTemp.LastIndexOf("<"c) - 1)
+            myMailTemp = myMailTemp.TrimEnd(">"c)
         End If
 
         myMailTemp = myMailTemp & "#c#"

@@ -13,9 +13,11 @@ Public Class BrowserTests
     <Fact>
     Public Sub StartReadsTheDataFilesAndEmptiesTheLists()
         File.WriteAllText(Path.Combine(DataPath, "MailSendList.txt"), "old#c#date#c#subject#c#body{CrLf}")
-        phone = Start()
+        ' More addresses than the 101 that Form1's address array is declared with.
+        Dim book As String() = Enumerable.Range(1, 120).Select(Function(i) "user" & i & "@localhost").ToArray()
+        phone = StartWith("Address.txt", book)
         Assert.Equal(File.ReadAllLines(Path.Combine(DataPath, "url.txt"))(0).Trim(), phone.txtURL.Text)
-        Assert.Equal(File.ReadAllLines(Path.Combine(DataPath, "Address.txt")), phone.ComboBoxMail.Items.Cast(Of String)())
+        Assert.Equal(book, phone.ComboBoxMail.Items.Cast(Of String)())
         Assert.Equal("", File.ReadAllText(Path.Combine(DataPath, "MailSendList.txt")))
         Assert.Equal("", File.ReadAllText(Path.Combine(DataPath, "MailReceiveList.txt")))
         Assert.False(phone.Panel1.Visible)

@@ -45,9 +45,13 @@ Public Class MailTests
         Assert.Equal("one", phone.lblMailBody.Text)
     End Sub
 
-    <Fact>
-    Public Sub EmptyAddressSendsNothingAndReturnsToTheMenu()
-        Send("", "Nobody", "none")
+    <Theory>
+    <InlineData("")>
+    <InlineData("nobody")>
+    Public Sub EmptyOrWrongAddressSendsNothingAndReturnsToTheMenu(ByVal address As String)
+        Using CloseMessageBoxes()
+            Send(address, "Nobody", "none")
+        End Using
         Assert.Equal("メール", phone.lblMailTitle.Text)
         Assert.False(phone.lblMailSend.Visible)
         Assert.Equal("", File.ReadAllText(Path.Combine(DataPath, "MailSendList.txt")))
@@ -76,20 +80,15 @@ Public Class MailTests
         Assert.Equal(place, phone.Location)
     End Sub
 
-    <Fact>
-    Public Sub WrongPopPasswordOpensAnEmptyBox()
+    <Theory>
+    <InlineData(5, "nohost.invalid")>
+    <InlineData(13, "wrong-password")>
+    Public Sub UnknownPopHostOrWrongPasswordOpensAnEmptyBox(ByVal line As Integer, ByVal value As String)
         SendToPhone("Waiting", "kept on the server")
-        Dim settings As String = Path.Combine(DataPath, "Setting.txt")
-        Dim shipped As String() = File.ReadAllLines(settings)
-        Dim wrong As String() = CType(shipped.Clone(), String())
-        wrong(wrong.Length - 1) = "wrong-password"
-        File.WriteAllLines(settings, wrong)
-        Try
-            phone.Close()
-            phone = Start()
-        Finally
-            File.WriteAllLines(settings, shipped)
-        End Try
+        Dim settings As String() = File.ReadAllLines(Path.Combine(DataPath, "Setting.txt"))
+        settings(line) = value
+        phone.Close()
+        phone = StartWith("Setting.txt", settings)
         phone.btnMail.PerformClick()
         phone.ListBox1.SelectedIndex = 0
         Assert.Equal("メール受信Box", phone.lblMailTitle.Text)

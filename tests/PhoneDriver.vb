@@ -17,6 +17,30 @@ Module PhoneDriver
         Return form
     End Function
 
+    ''' <summary>Starts Form1 on other lines for one data file, then puts the file back.</summary>
+    Public Function StartWith(ByVal fileName As String, ByVal lines As String()) As Form1
+        Dim dataFile As String = Path.Combine(DataPath, fileName)
+        Dim shipped As String() = File.ReadAllLines(dataFile)
+        File.WriteAllLines(dataFile, lines)
+        Try
+            Return Start()
+        Finally
+            File.WriteAllLines(dataFile, shipped)
+        End Try
+    End Function
+
+    ''' <summary>Closes every message box that shows while the returned timer runs.</summary>
+    Public Function CloseMessageBoxes() As Timer
+        Dim closer As New Timer() With {.Interval = 200}
+        AddHandler closer.Tick, Sub()
+                                    For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) Not TypeOf f Is Form1).ToArray()
+                                        box.Close()
+                                    Next
+                                End Sub
+        closer.Start()
+        Return closer
+    End Function
+
     ''' <summary>Handles the form's events until done gives True or the seconds are over.</summary>
     Public Function WaitFor(ByVal done As Func(Of Boolean), ByVal seconds As Double) As Boolean
         Dim deadline As DateTime = DateTime.Now.AddSeconds(seconds)
@@ -48,7 +72,7 @@ Module PhoneDriver
     ''' <summary>Sends a mail to the phone from another address and waits until it is delivered.</summary>
     Public Sub SendToPhone(ByVal subject As String, ByVal body As String, Optional ByVal attachment As String = Nothing)
         Dim waiting As Integer = MailboxCount()
-        Using message As New Net.Mail.MailMessage("teacher@localhost", "phone@localhost", subject, body)
+        Using message As New Net.Mail.MailMessage("""Teacher"" <teacher@localhost>", "phone@localhost", subject, body)
             If attachment IsNot Nothing Then message.Attachments.Add(New Net.Mail.Attachment(attachment))
             Using smtp As New Net.Mail.SmtpClient("localhost", 25)
                 smtp.Send(message)
