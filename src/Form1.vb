@@ -990,7 +990,7 @@ Public Class Form1
         ' gives a@b, so that a reply can be sent to it.
         If myMailTemp.IndexOf(""""c) > -1 Then
 
-            myMailTemp = myMailTemp.Substring(myMailTemp.LastIndexOf("<"c) + 1, myMailTemp.Length - myMailTemp.LastIndexOf("<"c) - 1)
+            myMailTemp = myMailTemp.Substring(myMailTemp.LastIndexOf("<"c) + 1)
             myMailTemp = myMailTemp.TrimEnd(">"c)
         End If
 

@@ -80,6 +80,7 @@ Public Class MailTests
         Assert.Equal(place, phone.Location)
     End Sub
 
+    ' Line 5 of Setting.txt is the POP host, line 13 the password.
     <Theory>
     <InlineData(5, "nohost.invalid")>
     <InlineData(13, "wrong-password")>
