@@ -55,7 +55,7 @@ Public Class Form1
     ''' </summary>
     Dim myMailFormMove, myMailFormX, myMailFormY, myMailFormMoveStep As Integer
 
-    Private Sub btnDisplay_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnEnter.Click
+    Private Sub btnEnter_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnEnter.Click
         WebBrowser1.Focus()
         ' SendKeys goes to whatever has focus, so the browser is focused first or the Enter would
         ' press a form button.
