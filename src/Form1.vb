@@ -336,7 +336,7 @@ Public Class Form1
 
         If myMode = "RM" Or myMode = "SM" Or myMode = "NM" Then
             myMode = "M"
-            DisplayMailManu()
+            DisplayMailMenu()
         End If
 
     End Sub
@@ -350,7 +350,7 @@ Public Class Form1
         Select Case myMode
             Case "W"
                 myMode = "M"
-                DisplayMailManu()
+                DisplayMailMenu()
 
             Case "RM"
 
@@ -403,7 +403,7 @@ Public Class Form1
                 subSendMail()
 
                 myMode = "M"
-                DisplayMailManu()
+                DisplayMailMenu()
         End Select
 
     End Sub
@@ -501,7 +501,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub DisplayMailManu()
+    Private Sub DisplayMailMenu()
         lblMailTitle.BackColor = Color.Aquamarine
 
         lblURL.Visible = False
@@ -746,7 +746,7 @@ Public Class Form1
                 Exit Sub
             End If
 
-            ' The indexes follow the order of the rows added in DisplayMailManu.
+            ' The indexes follow the order of the rows added in DisplayMailMenu.
             Select Case ListBox1.SelectedIndex
                 Case 0 '受診Box
                     DisplayReceiveMail()
