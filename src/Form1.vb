@@ -621,7 +621,7 @@ Public Class Form1
 
         ' An empty box hides the left soft key, since there is nothing to reply to or re-edit.
         If myMailMax >= 0 Then
-            lblMailAddress.text = "差出人:" & mySendAddress(0)
+            lblMailAddress.Text = "差出人:" & mySendAddress(0)
             lblMailDate.Text = "日時:" & mySendDate(0)
             lblMailBody.Text = mySendBody(0)
             ListBox1.Focus()
@@ -701,7 +701,7 @@ Public Class Form1
         Next
 
         If myMailMax >= 0 Then
-            lblMailAddress.text = "宛先:" & mySendAddress(0)
+            lblMailAddress.Text = "宛先:" & mySendAddress(0)
             lblMailDate.Text = "日時:" & mySendDate(0)
             lblMailBody.Text = mySendBody(0)
             ListBox1.Focus()
