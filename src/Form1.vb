@@ -904,12 +904,10 @@ Public Class Form1
 
         Dim datas As TKMP.Net.MailData() = client.MailDatas
 
-        Dim md3 As TKMP.Net.MailData
         Dim mdArraylist As New ArrayList
         For i As Integer = 0 To datas.Length - 1
-            md3 = datas(i)
 
-            mdArraylist.Add(md3)
+            mdArraylist.Add(datas(i))
 
         Next i
 
@@ -942,9 +940,7 @@ Public Class Form1
 
             ' Deletes the message just stored, by the same position. One that was not stored
             ' stays on the server.
-            Dim delos As TKMP.Net.MailData = client.MailDatas(myNumber)
-
-            If Not Trim(myMailTemp) = "" Then delos.Delete()
+            If Not Trim(myMailTemp) = "" Then client.MailDatas(myNumber).Delete()
 
             myNumber = myNumber + 1
 
