@@ -968,7 +968,7 @@ Public Class Form1
 
         Dim dt As String
         Dim fr As String
-        Dim sub1 As String
+        Dim subject As String
         Dim mr As TKMP.Reader.MailReader
 
         myMailTemp = ""
@@ -978,7 +978,7 @@ Public Class Form1
         'ヘッダの読み込み
         dt = New TKMP.Reader.Header.DateTime(mr).Value.ToString("yyyy/MM/dd HH:mm:ss")
         fr = mr.HeaderCollection("From")
-        sub1 = mr.HeaderCollection("Subject")
+        subject = mr.HeaderCollection("Subject")
 
 
         myMailTemp = fr
@@ -992,7 +992,7 @@ Public Class Form1
 
         myMailTemp = myMailTemp & "#c#"
         myMailTemp = myMailTemp & dt & "#c#"
-        myMailTemp = myMailTemp & sub1 & "#c#"
+        myMailTemp = myMailTemp & subject & "#c#"
 
     End Sub
 
